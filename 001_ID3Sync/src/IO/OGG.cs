@@ -55,7 +55,7 @@ namespace ID3Sync.IO
 				int oggsFinds = 0;
 				// b is a five-byte sliding window, so the "OggS" capture pattern plus a zero
 				// version byte is found at any offset. At most two pages are examined.
-				while (oggsFinds < 2 && (b[4] = br.ReadByte()) != -1)
+				while (oggsFinds < 2 && (b[4] = br.BaseStream.ReadByte()) != -1)
 				{
 					//Get the OGGS start and segments
 					if (b[0] == 'O' && b[1] == 'g' && b[2] == 'g' && b[3] == 'S' && b[4] == '\0')
@@ -698,9 +698,9 @@ namespace ID3Sync.IO
 
 			foreach (Vector v in data)
 			{
-				// Keys are compared case-sensitively, so an "artist" entry is not matched by
-				// "ARTIST".
-				if (v.Key == key)
+				// Field names are case-insensitive in Vorbis comments, so an "artist" entry is
+				// matched by "ARTIST".
+				if (String.Compare(v.Key, key, true) == 0)
 				{
 					sb.Append(v.Value);
 					sb.Append("; ");
@@ -726,7 +726,7 @@ namespace ID3Sync.IO
 				Vector v = (Vector)data[i];
 				// The index is only advanced when nothing is removed, because Remove shifts the
 				// later entries down.
-				if (v.Key == key) data.Remove(v); 
+				if (String.Compare(v.Key, key, true) == 0) data.Remove(v); 
 				else i++;
 			}
 
@@ -756,8 +756,7 @@ namespace ID3Sync.IO
 
 		public string Comment	
 		{
-			// Unlike the other keys this one is mixed case; the lookup and the stored key use
-			// exactly this text.
+			// Unlike the other keys this one is stored mixed case.
 			get {return GetValuesAsList("Comment");}
 			set	{SetValueFromList("Comment", value);}
 		}

@@ -722,7 +722,9 @@ namespace ID3Sync.IO
 						this.extHeader = new ID3v2ExtendedHeader(this, inputStream);
 					}
 
-					while(fs.Position - this.tagStart < this.tagLength) //Read frames until tag is read
+					// A tag decoded into memory has already been read from fs, so the position
+					// is then taken in the decoded copy, which starts after the 10-byte header.
+					while((inputStream == fs ? fs.Position - this.tagStart : inputStream.Position + 10) < this.tagLength) //Read frames until tag is read
 					{
 						try
 						{
@@ -886,8 +888,9 @@ namespace ID3Sync.IO
 			{
 				case ID3v2.TextEncoding.UTF16:
 					// The parameter named length is treated as an end index in data, not as a
-					// count; the final GetString uses length minus offset. Only one terminator
-					// byte is trimmed here.
+					// count; the final GetString uses length minus offset. A terminator is two
+					// zero bytes, or the single one that EncodeString writes: one is trimmed
+					// here, and an odd byte left over is the rest of it.
 					if(length>1 && data[length-1]==0x00 && data[length-2]==0x00) //Unicode strings are terminated by 2 bytes of 0x00
 					{
 						length--;
@@ -898,6 +901,7 @@ namespace ID3Sync.IO
 					{
 						offset+=2;
 					}
+					if(((length-offset) & 1) == 1) length--;
 					enc = new System.Text.UnicodeEncoding(false, true);
 					break;
 				case ID3v2.TextEncoding.UTF16BE:
@@ -905,6 +909,7 @@ namespace ID3Sync.IO
 					{
 						length--;
 					}
+					if(((length-offset) & 1) == 1) length--;
 					enc = new System.Text.UnicodeEncoding(true, false);
 					break;
 				case ID3v2.TextEncoding.UTF8:
