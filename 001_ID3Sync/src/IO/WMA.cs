@@ -137,7 +137,7 @@ namespace ID3Sync.IO {
 		}
 
 		// GUID: 203CFFE3-2E18-4fdf-B59D-6E71530534CF
-		[Guid("203CFFE3-2E18-4fdf-B59D-6E71530534CF"),
+		[ComImport, Guid("203CFFE3-2E18-4fdf-B59D-6E71530534CF"),
 		InterfaceType(ComInterfaceType.InterfaceIsIUnknown)]
 		private interface IWMMetadataEditor2 {
 			void Open(
