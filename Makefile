@@ -37,9 +37,9 @@ build:
 # registry under $HOME/.mono/registry), forms under Xvfb and the services stand-in on this machine.
 test:
 	rm -rf $(OUT) && mkdir -p $(OUT)/home $(OUT)/data
-	$(SERVER) $(PORT) $(EXPIRY) $(OUT)/data & echo $$! > $(OUT)/server.pid; sleep 2
-	-for t in $(TESTS); do (cd $$(dirname $$t) && HOME=$(OUT)/home http_proxy=http://127.0.0.1:$(PORT) \
-		xvfb-run -a mono xunit.console.exe $$(basename $$t) -noappdomain -xml $(OUT)/$$(basename $$t).xml); done
+	$(SERVER) $(PORT) $(EXPIRY) $(OUT)/data > $(OUT)/server.log & echo $$! > $(OUT)/server.pid; sleep 2
+	-for t in $(TESTS); do (cd $$(dirname $$t) && HOME=$(OUT)/home DBS_DATA=$(OUT)/data http_proxy=http://127.0.0.1:$(PORT) \
+		xvfb-run -a mono xunit.console.exe $$(basename $$t) -noappdomain -parallel none -xml $(OUT)/$$(basename $$t).xml); done
 	kill $$(cat $(OUT)/server.pid)
 	@cat $(OUT)/*.xml | grep -o '<assembly [^>]*' | \
 		sed -E 's/.* passed="([0-9]+)" failed="([0-9]+)".*errors="([0-9]+)".*/\1 \2 \3/' | \

@@ -24,7 +24,12 @@ Public Class frmRegister
 #Region "Web Server Related Methods"
 
     Private Sub lnkRegistration_LinkClicked(ByVal sender As System.Object, ByVal e As System.Windows.Forms.LinkLabelLinkClickedEventArgs) Handles lnkRegistration.LinkClicked
-        System.Diagnostics.Process.Start("http://www.vendor.example/mediaaudiocutter/register.htm")
+        ' Mono's Process.Start(url) finds no browser, so there the URL goes to xdg-open.
+        If Type.GetType("Mono.Runtime") Is Nothing Then
+            System.Diagnostics.Process.Start("http://www.vendor.example/mediaaudiocutter/register.htm")
+        Else
+            System.Diagnostics.Process.Start("xdg-open", "http://www.vendor.example/mediaaudiocutter/register.htm")
+        End If
     End Sub
 
     Private Sub cmdClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdClose.Click
