@@ -50,9 +50,9 @@ test:
 # there is no display), and stops the server when the program ends.
 start: build
 	mkdir -p $(OUT)/data
-	$(SERVER) $(PORT) $(EXPIRY) $(OUT)/data & pid=$$!; sleep 2; \
-	cd 002_MediaAudioCutter/src/$(BIN) && if [ -n "$$DISPLAY" ]; then X=; else X="xvfb-run -a"; fi; \
-	http_proxy=http://127.0.0.1:$(PORT) $$X mono MediaAudioCutter.exe; kill $$pid
+	$(SERVER) $(PORT) $(EXPIRY) $(OUT)/data & trap "kill $$!" EXIT INT TERM; sleep 2; \
+	cd 002_MediaAudioCutter/src/$(BIN) && http_proxy=http://127.0.0.1:$(PORT) \
+		$$([ -n "$$DISPLAY" ] || echo xvfb-run -a) mono MediaAudioCutter.exe
 
 example:
 	$(DOTNET_BUILD) 001_ID3Sync/example/ID3SyncExample.csproj
