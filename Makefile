@@ -37,10 +37,12 @@ build:
 # registry under $HOME/.mono/registry), forms under Xvfb and the services stand-in on this machine.
 test:
 	rm -rf $(OUT) && mkdir -p $(OUT)/home $(OUT)/data
+	Xvfb -displayfd 3 -screen 0 1024x768x24 -nolisten tcp 3> $(OUT)/display 2> /dev/null & echo $$! > $(OUT)/xvfb.pid
 	$(SERVER) $(PORT) $(EXPIRY) $(OUT)/data > $(OUT)/server.log & echo $$! > $(OUT)/server.pid; sleep 2
-	-for t in $(TESTS); do (cd $$(dirname $$t) && HOME=$(OUT)/home DBS_DATA=$(OUT)/data http_proxy=http://127.0.0.1:$(PORT) \
-		xvfb-run -a mono xunit.console.exe $$(basename $$t) -noappdomain -parallel none -xml $(OUT)/$$(basename $$t).xml); done
-	kill $$(cat $(OUT)/server.pid)
+	for i in $$(seq 50); do [ -s $(OUT)/display ] && break; sleep 0.2; done
+	-for t in $(TESTS); do (cd $$(dirname $$t) && DISPLAY=:$$(cat $(OUT)/display) HOME=$(OUT)/home DBS_DATA=$(OUT)/data \
+		http_proxy=http://127.0.0.1:$(PORT) mono xunit.console.exe $$(basename $$t) -noappdomain -parallel none -xml $(OUT)/$$(basename $$t).xml); done
+	kill $$(cat $(OUT)/server.pid) $$(cat $(OUT)/xvfb.pid)
 	@cat $(OUT)/*.xml | grep -o '<assembly [^>]*' | \
 		sed -E 's/.* passed="([0-9]+)" failed="([0-9]+)".*errors="([0-9]+)".*/\1 \2 \3/' | \
 		awk '{p+=$$1; f+=$$2+$$3} END {print p " passed, " f " failed"}' | tee $(OUT)/summary.txt
