@@ -60,6 +60,17 @@ Public Class MainTests
     End Function
 
     <Fact>
+    Public Sub StartOpensTheMainWindowAndRunsUntilItCloses()
+        Dim l_objProcess As Process = Process.Start(New ProcessStartInfo("mono", "MediaAudioCutter.exe") With {
+            .WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory, .UseShellExecute = False, .RedirectStandardError = True})
+        Try
+            Assert.False(l_objProcess.WaitForExit(5000), "The program ended: " & If(l_objProcess.HasExited, l_objProcess.StandardError.ReadToEnd(), ""))
+        Finally
+            If Not l_objProcess.HasExited Then l_objProcess.Kill()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub MediaInformationOKKeepsTrimmedValuesAndCancelKeepsTheLast()
         Dim l_frm As New frmID3Input
         InDialog(l_frm, Sub()
