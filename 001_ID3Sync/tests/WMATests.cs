@@ -1,26 +1,11 @@
 using System;
-using System.Diagnostics;
 using System.IO;
 using ID3Sync.IO;
 using Xunit;
 
-public class WMATests : IDisposable {
-	private readonly string dir = Path.Combine(Path.GetTempPath(), "wma-" + Guid.NewGuid().ToString("N"));
-
-	public WMATests() { Directory.CreateDirectory(dir); }
-
-	public void Dispose() { Directory.Delete(dir, true); }
-
-	private string MakeWma() {
-		string path = Path.Combine(dir, "x.wma");
-		var info = new ProcessStartInfo("ffmpeg", "-nostdin -loglevel error -y -f lavfi -i sine=d=1 -c:a wmav2 \"" + path + "\"") {
-			UseShellExecute = false
-		};
-		using (Process p = Process.Start(info)) {
-			p.WaitForExit();
-			Assert.Equal(0, p.ExitCode);
-		}
-		return path;
+public class WMATests {
+	private static string MakeWma() {
+		return ID3Sync.Tests.TestFiles.Ffmpeg(".wma", "-c:a wmav2");
 	}
 
 	[Fact]
@@ -57,6 +42,6 @@ public class WMATests : IDisposable {
 
 	[Fact]
 	public void MissingFileThrowsFileNotFound() {
-		Assert.Throws<FileNotFoundException>(() => new WMA(Path.Combine(dir, "none.wma")));
+		Assert.Throws<FileNotFoundException>(() => new WMA(ID3Sync.Tests.TestFiles.TempPath(".wma")));
 	}
 }
