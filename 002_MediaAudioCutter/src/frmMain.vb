@@ -57,6 +57,7 @@ Public Class frmMain
 
     ' Saves the opened media file as the given type ("MP3", "AAC+" or "DM") to the output path.
     Friend Sub SaveAs(ByVal a_strFileType As String, ByVal a_strOutputPath As String)
+        Dim l_strMediaType As String = GetMediaType()
         Dim l_strTempFile As String = String.Empty
         Try
             Select Case a_strFileType
@@ -64,13 +65,13 @@ Public Class frmMain
                     l_strTempFile = CreateTaggedMP3()
                     IO.File.Copy(l_strTempFile, a_strOutputPath, True)
                 Case "AAC+"
-                    If GetMediaType() <> "WAV" Then Throw New Exception("Please open a WAV file to save it as AAC+.")
+                    If l_strMediaType <> "WAV" Then Throw New Exception("Please open a WAV file to save it as AAC+.")
                     AACEncoding.EncodeWAVToAACPlus(Me.txtMediaFile.Text, CInt(Me.cboBitrate.SelectedItem), a_strOutputPath)
                 Case "DM"
                     Dim l_strDMFile As String
-                    If GetMediaType() = "AAC+" Then
+                    If l_strMediaType = "AAC+" Then
                         l_strDMFile = DMCreation.CreateDMFile(Me.txtMediaFile.Text, "AAC+")
-                    ElseIf GetMediaType() = "MP3" Then
+                    ElseIf l_strMediaType = "MP3" Then
                         l_strTempFile = CreateTaggedMP3()
                         l_strDMFile = DMCreation.CreateDMFile(l_strTempFile, "MP3")
                     Else
