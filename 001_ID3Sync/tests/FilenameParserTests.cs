@@ -48,6 +48,12 @@ namespace ID3Sync.Tests
 			Assert.Equal(@"%L\%A\%N-%T", parser.Pattern);
 			parser.ParseFilename();
 			Assert.Equal(("Music", "Artist Name", "3", "Song Title"), (parser.Album, parser.Artist, parser.Track, parser.Title));
+
+			// Characters that mean something in a regular expression are matched as they are.
+			tag.Title = "A+B {Live} $5 ^";
+			parser = new FilenameParser(@"C:\Music\Artist Name\03 - A+B {Live} $5 ^.mp3", "%A");
+			parser.GuessPattern(tag, tag);
+			Assert.Equal(@"%L\%A\%N-%T", parser.Pattern);
 		}
 	}
 }

@@ -81,6 +81,37 @@ namespace ID3Sync.Tests
 		}
 
 		[Fact]
+		public void Version23FrameFlagsAreReadAndWrittenInTheirOwnBits()
+		{
+			// Grouping (0x20) puts a group byte before the text, compression (0x80) leaves the text
+			// unread; file alter discard (0x40) keeps the frame on save, tag alter discard (0x80) drops it.
+			byte[] grouped = TestFiles.Frame(3, "TIT2", new byte[] { 7 }.Concat(TestFiles.Text("Grouped")).ToArray());
+			byte[] compressed = TestFiles.Frame(3, "TYER", new byte[] { 0, 0, 0, 4, 0x78, 0x9C, 3, 0 });
+			byte[] fileAlter = TestFiles.Frame(3, "TPE1", TestFiles.Text("Kept"));
+			byte[] tagAlter = TestFiles.Frame(3, "XTST", TestFiles.Text("Dropped"));
+			grouped[9] = 0x20; compressed[9] = 0x80; fileAlter[8] = 0x40; tagAlter[8] = 0x80;
+			string path = TestFiles.Mp3(3, 0, 50, grouped, compressed, fileAlter, tagAlter);
+			var tag = new ID3v2(path);
+			Assert.Equal(("Grouped", "", "Kept"), (tag.Title, tag.Year, tag.Artist));
+
+			tag.WriteTag();
+			Assert.Equal(("Grouped", "Kept"), (new ID3v2(path).Title, new ID3v2(path).Artist));
+			string file = Encoding.GetEncoding(28591).GetString(File.ReadAllBytes(path));
+			Assert.Equal(0x20, file[file.IndexOf("TIT2") + 9]);
+			Assert.Equal(0x80, file[file.IndexOf("TYER") + 9]);
+			Assert.Equal(0x40, file[file.IndexOf("TPE1") + 8]);
+			Assert.DoesNotContain("XTST", file);
+		}
+
+		[Fact]
+		public void FileOthersOnlyLetBeReadIsRead()
+		{
+			string path = TestFiles.Mp3(3, 0, 50, TestFiles.Frame(3, "TIT2", TestFiles.Text("Shared")));
+			using (new FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read))
+				Assert.Equal("Shared", new ID3v2(path).Title);
+		}
+
+		[Fact]
 		public void WriteSavesInPlaceWhenTheFramesFitElseRebuildsWithPadding()
 		{
 			string path = TestFiles.Mp3(3, 0, 0, TestFiles.Frame(3, "TIT2", TestFiles.Text("Short")));
@@ -88,7 +119,7 @@ namespace ID3Sync.Tests
 			tag.Title = "A longer title than before";
 			tag.WriteTag();
 			byte[] rebuilt = File.ReadAllBytes(path);
-			int frameBytes = 10 + 1 + 2 + 2 * "A longer title than before".Length + 1;
+			int frameBytes = 10 + 1 + 2 + 2 * "A longer title than before".Length + 2;
 			Assert.Equal(10 + frameBytes + 1024 + TestFiles.Audio.Length, rebuilt.Length);
 			Assert.Equal(TestFiles.Audio, rebuilt.Skip(rebuilt.Length - TestFiles.Audio.Length).ToArray());
 
@@ -149,6 +180,22 @@ namespace ID3Sync.Tests
 			Assert.Equal("Neu", again.Comment);
 			Assert.Equal("Kommentar", again.LookupComment("", "deu"));
 			Assert.Equal(" 000", again.LookupComment("iTunNORM", "eng"));
+		}
+
+		[Fact]
+		public void Utf16TextOfEitherByteOrderAndDescribedUtf16CommentsAreRead()
+		{
+			byte[] bigEndian = new byte[] { 1, 0xFE, 0xFF }.Concat(Encoding.BigEndianUnicode.GetBytes("Big end\0")).ToArray();
+			byte[] described = new byte[] { 1 }.Concat(Encoding.ASCII.GetBytes("eng")).Concat(TestFiles.Text("iTunNORM").Skip(1)).Concat(TestFiles.Text("Value").Skip(1)).ToArray();
+			string path = TestFiles.Mp3(3, 0, 50, TestFiles.Frame(3, "TIT2", bigEndian), TestFiles.Frame(3, "COMM", described));
+			var tag = new ID3v2(path);
+			Assert.Equal("Big end", tag.Title);
+			Assert.Equal("Value", tag.LookupComment("iTunNORM", "eng"));
+
+			// Written back, each string ends in a two-byte terminator.
+			tag.SetComment("iTunNORM", "eng", "New", ID3v2.TextEncoding.UTF16);
+			tag.WriteTag();
+			Assert.Equal("New", new ID3v2(path).LookupComment("iTunNORM", "eng"));
 		}
 	}
 }

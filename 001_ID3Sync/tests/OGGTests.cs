@@ -79,6 +79,18 @@ namespace ID3Sync.Tests
 			string path = TestFiles.Ffmpeg(".mp3", "");
 			var e = Assert.Throws<OGGException>(() => new OGG(path));
 			Assert.Equal(Resource.GetString("exOGGNoComment"), e.Message);
+
+			// A comment that goes on into the next page is not read as far as the page ends.
+			path = TestFiles.Ffmpeg(".ogg", "-c:a libvorbis -metadata title=" + new string('t', 70000));
+			Assert.Throws<OGGException>(() => new OGG(path));
+		}
+
+		[Fact]
+		public void FileOthersOnlyLetBeReadIsRead()
+		{
+			string path = TestFiles.Ffmpeg(".ogg", "-c:a libvorbis -metadata title=Shared");
+			using (new FileStream(path, FileMode.Open, FileAccess.Read, FileShare.Read))
+				Assert.Equal("Shared", new OGG(path).Title);
 		}
 
 		/// <summary>The Ogg page checksum, bit by bit: polynomial 0x04C11DB7, no reflection, initial 0.</summary>

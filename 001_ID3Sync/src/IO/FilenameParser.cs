@@ -145,6 +145,11 @@ namespace ID3Sync.IO {
             clean = clean.Replace("(", @"\(");
             clean = clean.Replace(")", @"\)");
             clean = clean.Replace(".", @"\.");
+            clean = clean.Replace("+", @"\+");
+            clean = clean.Replace("$", @"\$");
+            clean = clean.Replace("^", @"\^");
+            clean = clean.Replace("{", @"\{");
+            clean = clean.Replace("}", @"\}");
             return clean;
         }
 

@@ -48,7 +48,7 @@ namespace ID3Sync.IO
 
 			// The reader and its stream are disposed on every exit, including the early return and
 			// the throws.
-			using (BinaryReader br = new BinaryReader(new FileStream(filename, FileMode.Open)))
+			using (BinaryReader br = new BinaryReader(new FileStream(filename, FileMode.Open, FileAccess.Read)))
 			{
 				//Scan the start of the file to determine locations of the OGGS and vorbis comment
 				int[] b = new int[5];
@@ -96,6 +96,12 @@ namespace ID3Sync.IO
 								byte[] header = br.ReadBytes(7);
 								if (header[0] == 0x03 && header[1] == 'v' && header[2] == 'o' && header[3] == 'r' && header[4] == 'b' && header[5] == 'i' && header[6] == 's')
 								{
+									// A last lacing value of 255 on the page means the comment goes
+									// on into the next page, which is neither read nor rewritten.
+									if ((byte)oggsSegments[i] == 255)
+									{
+										throw new OGGException(Resource.GetString("exOGGNoComment"));
+									}
 									vorbisStartSegment = startingSegment;
 									vorbisStart = (int)br.BaseStream.Position - 7;
 									vorbisLength = size;

@@ -290,6 +290,13 @@ namespace ID3Sync.IO
 				}
 				this.statusFlags = flags[0];
 				this.formatFlags = flags[1];
+				// Version 3 keeps the same flags in other bits; they are held in the version 4
+				// layout that the flag properties read, and GetFrame puts them back.
+				if(this.parent.header.Version==3)
+				{
+					this.statusFlags = (byte)((flags[0] >> 1) & 0x70);
+					this.formatFlags = (byte)(((flags[1] >> 4) & 0x0C) | ((flags[1] << 1) & 0x40));
+				}
 				
 				// The frame body must end inside the tag. Without this check, a corrupt length
 				// could allocate a huge buffer or read into the audio data.
@@ -394,6 +401,11 @@ namespace ID3Sync.IO
 				System.Array.Copy(length, 0, frame, 4, 4);
 				frame[8] = this.statusFlags;
 				frame[9] = this.formatFlags;
+				if(this.parent.header.Version==3)
+				{
+					frame[8] = (byte)((this.statusFlags << 1) & 0xE0);
+					frame[9] = (byte)(((this.formatFlags << 4) & 0xC0) | ((this.formatFlags >> 1) & 0x20));
+				}
 				System.Array.Copy(this.data, 0, frame, 10, this.frameLength);
 				return frame;
 			}
@@ -659,7 +671,7 @@ namespace ID3Sync.IO
 		///// BEGIN LOW-LEVEL ID3v2 TAG METHODS
 		public void ReadTag()
 		{
-			using(System.IO.FileStream fs = new System.IO.FileStream(this.filename, System.IO.FileMode.Open))
+			using(System.IO.FileStream fs = new System.IO.FileStream(this.filename, System.IO.FileMode.Open, System.IO.FileAccess.Read))
 			{
 				//Identify Header
 				int[] headerIdent = new int[3];
@@ -889,20 +901,21 @@ namespace ID3Sync.IO
 				case ID3v2.TextEncoding.UTF16:
 					// The parameter named length is treated as an end index in data, not as a
 					// count; the final GetString uses length minus offset. A terminator is two
-					// zero bytes, or the single one that EncodeString writes: one is trimmed
-					// here, and an odd byte left over is the rest of it.
+					// zero bytes, or a single one in some files: one is trimmed here, and an odd
+					// byte left over is the rest of it.
 					if(length>1 && data[length-1]==0x00 && data[length-2]==0x00) //Unicode strings are terminated by 2 bytes of 0x00
 					{
 						length--;
 					}
-					// A little-endian byte order mark is skipped. The decoder is built with the
+					// A byte order mark of either order is skipped. The decoder is built with the
 					// matching byte order.
-					if(data.Length > offset+1 && data[offset]==0xFF && data[offset+1]==0xFE) //Unicode strings begin with a BOM marker
+					bool bigEndian = data.Length > offset+1 && data[offset]==0xFE && data[offset+1]==0xFF;
+					if(bigEndian || data.Length > offset+1 && data[offset]==0xFF && data[offset+1]==0xFE) //Unicode strings begin with a BOM marker
 					{
 						offset+=2;
 					}
 					if(((length-offset) & 1) == 1) length--;
-					enc = new System.Text.UnicodeEncoding(false, true);
+					enc = new System.Text.UnicodeEncoding(bigEndian, true);
 					break;
 				case ID3v2.TextEncoding.UTF16BE:
 					if(length>1 && data[length-1]==0x00 && data[length-2]==0x00) //Unicode strings are terminated by 2 bytes of 0x00
@@ -958,10 +971,10 @@ namespace ID3Sync.IO
 
 			byte[] bom = enc.GetPreamble();
 			int byteCount = enc.GetByteCount(str);
-			// The buffer holds the preamble, the encoded text, and a single zero byte. An empty
-			// string gets nullBytes extra zeros. For example, UTF16 "ab" takes 2 + 4 + 1 = 7
-			// bytes, and UTF16 "" takes 2 + 0 + 2 = 4 bytes.
-			byte[] retStr = new byte[byteCount+bom.Length+(byteCount>0 ? 1 : 1+nullBytes)];
+			// The buffer holds the preamble, the encoded text, and a terminator of 1 + nullBytes
+			// zero bytes. For example, UTF16 "ab" takes 2 + 4 + 2 = 8 bytes, and UTF16 "" takes
+			// 2 + 0 + 2 = 4 bytes.
+			byte[] retStr = new byte[byteCount+bom.Length+1+nullBytes];
 			System.Array.Copy(bom, 0, retStr, 0, bom.Length);
 			enc.GetBytes(str, 0, str.Length, retStr, bom.Length);
 			return retStr;
@@ -1136,7 +1149,8 @@ namespace ID3Sync.IO
 								}
 								else
 								{
-									if(i+1<thisFrame.ContentLength && thisFrame.Data[i+1]==0x00)
+									// A two-byte terminator starts on a character boundary.
+									if((i-offset)%2==0 && i+1<thisFrame.ContentLength && thisFrame.Data[i+1]==0x00)
 									{
 										descEnd=i+1;
 										break;
@@ -1195,7 +1209,8 @@ namespace ID3Sync.IO
 								}
 								else
 								{
-									if(i+1<thisFrame.ContentLength && thisFrame.Data[i+1]==0x00)
+									// A two-byte terminator starts on a character boundary.
+									if((i-offset)%2==0 && i+1<thisFrame.ContentLength && thisFrame.Data[i+1]==0x00)
 									{
 										descEnd=i+1;
 										break;
