@@ -2,7 +2,8 @@
 // WMCreateEditor returns one object with two COM interfaces, IWMMetadataEditor2 and
 // IWMHeaderInfo3, whose vtable slots follow the declarations in 001_ID3Sync/src/IO/WMA.cs.
 // Title, Author and Description are TagLib's title, artist and comment; any other name is an
-// ASF attribute. Stream numbers are ignored: every attribute is file-level.
+// ASF attribute. Stream numbers are ignored: every attribute is file-level. A string that is set
+// must end in its terminator (WMT_TYPE_STRING is null-terminated), as GetAttributeByName's does.
 #include <cstdint>
 #include <cstring>
 #include <taglib/asffile.h>
@@ -157,7 +158,10 @@ public:
 		TagLib::ASF::Attribute a;
 		switch (type) {
 		case T_STRING: {
-			while (n >= 2 && !value[n - 2] && !value[n - 1]) n -= 2;  // drop any terminator
+			// A string value ends in its two-byte terminator and the length counts it, so the last
+			// character is taken to be that terminator, whatever it holds; any zeros before it go too.
+			n = n >= 2 ? n - 2 : 0;
+			while (n >= 2 && !value[n - 2] && !value[n - 1]) n -= 2;
 			TagLib::String s = FromUtf16((const WCHAR *)value, n & ~(size_t)1);
 			if (key == "Title") { tag()->setTitle(s); return S_OK; }
 			if (key == "Author") { tag()->setArtist(s); return S_OK; }

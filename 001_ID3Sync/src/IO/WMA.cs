@@ -286,8 +286,7 @@ namespace ID3Sync.IO {
 		/// Every field is overwritten. An attribute that is absent becomes "" or, for the track, 0.
 		/// </summary>
 		public void ReadTag() {
-			// Declared outside the try block, but Close is called only on success, so an exception
-			// leaves the editor open.
+			// Declared outside the try block, so that the finally block releases it on every exit.
 			IWMMetadataEditor2 outWmEditor = null; // to draw it out of the try{}
 
 			try {
@@ -339,11 +338,16 @@ namespace ID3Sync.IO {
 					throw new FileNotFoundException();
 				else
 					throw e;
+			} finally {
+				// Releasing the editor closes the file, also when an error left it open.
+				if(outWmEditor != null)
+					Marshal.ReleaseComObject(outWmEditor);
 			}
 		}
 
 		/// <summary>
-		/// Writes all seven attributes, including empty ones. Nothing reaches the file until Flush.
+		/// Writes all seven attributes, including empty ones, strings with their terminator. Nothing
+		/// reaches the file until Flush.
 		/// </summary>
 		public void WriteTag() {
 			IWMMetadataEditor2 outWmEditor = null; // to draw it out of the try{}
@@ -355,32 +359,32 @@ namespace ID3Sync.IO {
 
 
 				SetAttributeByName(outWmHeader, "WM/AlbumTitle", 
-					System.Text.Encoding.Unicode.GetBytes(album),
+					System.Text.Encoding.Unicode.GetBytes(album + "\0"),
 					WMT_ATTR_DATATYPE.WMT_TYPE_STRING
 				);
 
 				SetAttributeByName(outWmHeader, "Author", 
-					System.Text.Encoding.Unicode.GetBytes(artist),
+					System.Text.Encoding.Unicode.GetBytes(artist + "\0"),
 					WMT_ATTR_DATATYPE.WMT_TYPE_STRING
 				);
 
 				SetAttributeByName(outWmHeader, "Title", 
-					System.Text.Encoding.Unicode.GetBytes(title),
+					System.Text.Encoding.Unicode.GetBytes(title + "\0"),
 					WMT_ATTR_DATATYPE.WMT_TYPE_STRING
 				);
 
 				SetAttributeByName(outWmHeader, "WM/Year", 
-					System.Text.Encoding.Unicode.GetBytes(year),
+					System.Text.Encoding.Unicode.GetBytes(year + "\0"),
 					WMT_ATTR_DATATYPE.WMT_TYPE_STRING
 				);
 
 				SetAttributeByName(outWmHeader, "Description", 
-					System.Text.Encoding.Unicode.GetBytes(comment),
+					System.Text.Encoding.Unicode.GetBytes(comment + "\0"),
 					WMT_ATTR_DATATYPE.WMT_TYPE_STRING
 				);
 
 				SetAttributeByName(outWmHeader, "WM/Genre", 
-					System.Text.Encoding.Unicode.GetBytes(genre),
+					System.Text.Encoding.Unicode.GetBytes(genre + "\0"),
 					WMT_ATTR_DATATYPE.WMT_TYPE_STRING
 				);
 
@@ -396,6 +400,10 @@ namespace ID3Sync.IO {
 					throw new FileNotFoundException();
 				else
 					throw e;
+			} finally {
+				// Releasing the editor closes the file, also when an error left it open.
+				if(outWmEditor != null)
+					Marshal.ReleaseComObject(outWmEditor);
 			}
 		}
 
