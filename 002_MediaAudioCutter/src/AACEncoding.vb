@@ -59,6 +59,7 @@ Public Class AACEncoding
         l_objProcess.Start()
         ' Blocks the calling thread until the encoder exits.
         l_objProcess.WaitForExit()
+        l_objProcess.Close()
 
         Try
             System.IO.File.Delete(l_strWavFilePathTransform)

@@ -131,15 +131,6 @@ Public Class DMCreation
             ' back.
             l_strResultGuid = l_objDMCreationDB.AddDMUpload(l_arrbyteDMData)
 
-            ' A failed delete is ignored so that a cleanup error never hides an identifier already
-            ' returned by the service.
-            Try
-                System.IO.File.Delete(l_strDMFileOutput)
-            Catch ex As Exception
-                ' do nothing.
-            End Try
-
-
         Catch ex As Net.WebException
             ' Every WebException, including HTTP errors returned by the server, is reported with
             ' this one connectivity message.
@@ -150,6 +141,15 @@ Public Class DMCreation
             If l_objReadingStream IsNot Nothing Then
                 l_objReadingStream.Close()
             End If
+
+            ' The package is deleted whether or not the upload went through. A failed delete is
+            ' ignored so that a cleanup error never hides an identifier already returned by the
+            ' service.
+            Try
+                System.IO.File.Delete(l_strDMFileOutput)
+            Catch ex As Exception
+                ' do nothing.
+            End Try
         End Try
 
 
