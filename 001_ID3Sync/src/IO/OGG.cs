@@ -159,7 +159,7 @@ namespace ID3Sync.IO
 				}
 				string key = userComment.Substring(0, divider);
 				string value = userComment.Substring(divider + 1, userComment.Length - divider - 1);
-				data.Add(new Vector(key, value));
+				data.Add(new UserComment(key, value));
 			}
 		}
 
@@ -202,7 +202,7 @@ namespace ID3Sync.IO
 			//Write the number of user comments we have
 			bw.Write(data.Count);
 
-			foreach (Vector v in data)
+			foreach (UserComment v in data)
 			{
 				string user = v.Key + "=" + v.Value;
 				byte[] userBytes = Encoding.UTF8.GetBytes(user);
@@ -271,7 +271,7 @@ namespace ID3Sync.IO
 				bw.BaseStream.Seek(oggsStart + 22, SeekOrigin.Begin);
 				// The checksum field at offset 22 must be zero while the page CRC is computed; the
 				// real value is written at the end.
-				bw.Write((int)0); //Clear out the CRC
+				bw.Write(0); //Clear out the CRC
 				bw.Write((byte)oggsSegments.Count);
 				foreach (byte b in oggsSegments)
 				{
@@ -446,14 +446,14 @@ namespace ID3Sync.IO
 					{
 						// Bits above order pile up in the ulong but never reach the index, because
 						// of the 0xff mask; crcmask trims them at the end.
-						crc = ((crc << 8) ^ (ulong)crctab[((crc >> (order - 8)) & 0xff) ^ p[i]]);
+						crc = ((crc << 8) ^ crctab[((crc >> (order - 8)) & 0xff) ^ p[i]]);
 					}
 				}
 				else
 				{
 					for (int i = 0; i < p.Length; i++)
 					{
-						crc = (crc >> 8) ^ (ulong)crctab[(crc & 0xff) ^ p[i]];
+						crc = (crc >> 8) ^ crctab[(crc & 0xff) ^ p[i]];
 					}
 				}
 
@@ -483,7 +483,7 @@ namespace ID3Sync.IO
 				{
 					for (int i = 0; i < p.Length; i++)
 					{
-						crc = ((crc << 8) | p[i]) ^ (ulong)crctab[(crc >> (order - 8)) & 0xff];
+						crc = ((crc << 8) | p[i]) ^ crctab[(crc >> (order - 8)) & 0xff];
 					}
 				}
 				else
@@ -499,14 +499,14 @@ namespace ID3Sync.IO
 					// out of the register.
 					for (int i = 0; i < (order / 8); i++)
 					{
-						crc = (crc << 8) ^ (ulong)crctab[(crc >> (order - 8)) & 0xff];
+						crc = (crc << 8) ^ crctab[(crc >> (order - 8)) & 0xff];
 					}
 				}
 				else
 				{
 					for (int i = 0; i < (order / 8); i++)
 					{
-						crc = (crc >> 8) ^ (ulong)crctab[crc & 0xff];
+						crc = (crc >> 8) ^ crctab[crc & 0xff];
 					}
 				}
 
@@ -527,7 +527,7 @@ namespace ID3Sync.IO
 				for (i = 0; i < p.Length; i++)
 				{
 
-					c = (ulong)p[i];
+					c = p[i];
 					if (refin != 0)
 					{
 						c = Reflect(c, 8);
@@ -567,7 +567,7 @@ namespace ID3Sync.IO
 				for (i = 0; i < p.Length; i++)
 				{
 
-					c = (ulong)p[i];
+					c = p[i];
 					if (refin != 0)
 					{
 						c = Reflect(c, 8);
@@ -600,7 +600,7 @@ namespace ID3Sync.IO
 
 				for (int i = 0; i < p.Length; i++)
 				{
-					uint temp = (uint)p[i];
+					uint temp = p[i];
 					temp <<= 8;
 					for (int b = 0; b < 8; b++)
 					{
@@ -671,11 +671,11 @@ namespace ID3Sync.IO
 		/// Holds one KEY=value comment. Keys may repeat, so the entries are kept as a list rather
 		/// than a map.
 		/// </summary>
-		private class Vector
+		private class UserComment
 		{
 			private string key, value;
 
-			public Vector(string key, string value)
+			public UserComment(string key, string value)
 			{
 				this.key = key;
 				this.value = value;
@@ -702,7 +702,7 @@ namespace ID3Sync.IO
 		{
 			StringBuilder sb = new StringBuilder();
 
-			foreach (Vector v in data)
+			foreach (UserComment v in data)
 			{
 				// Field names are case-insensitive in Vorbis comments, so an "artist" entry is
 				// matched by "ARTIST".
@@ -729,17 +729,17 @@ namespace ID3Sync.IO
 			//Remove all existing values for the key
 			for (int i = 0; i < data.Count; )
 			{
-				Vector v = (Vector)data[i];
+				UserComment v = (UserComment)data[i];
 				// The index is only advanced when nothing is removed, because Remove shifts the
 				// later entries down.
 				if (String.Compare(v.Key, key, true) == 0) data.Remove(v); 
 				else i++;
 			}
 
-			//Split the string value into seperate vector entries
+			//Split the string value into separate user comment entries
 			string[] values = Regex.Split(value, "; ");
-			foreach (string y in values)
-				data.Add(new Vector(key, y));
+			foreach (string part in values)
+				data.Add(new UserComment(key, part));
 		}
 
 		public string Artist	
