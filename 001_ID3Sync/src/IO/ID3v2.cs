@@ -785,7 +785,6 @@ namespace ID3Sync.IO
 					this.tagLength = 0;
 				}
 			}
-			return;
 		}
 
 		private byte[] ReadMP3()
@@ -1168,8 +1167,7 @@ namespace ID3Sync.IO
 						{
 							// The comment text starts right after the description's terminator.
 							offset = descEnd+1;
-							string comment = ID3v2.DecodeString(encoding, thisFrame.Data, offset, thisFrame.ContentLength);
-							return comment;
+							return ID3v2.DecodeString(encoding, thisFrame.Data, offset, thisFrame.ContentLength);
 						}
 					}
 				}
@@ -1258,10 +1256,10 @@ namespace ID3Sync.IO
 			// The new body is the ASCII encoding byte, the language, the description, and two zero
 			// bytes. The frame is matched by SetComment on the next call.
 			byte[] data = new byte[bLang.Length + bDesc.Length + 3];
-			data[0] = (byte)0x00;
+			data[0] = (byte)TextEncoding.ASCII;
 			Array.Copy(bLang, 0, data, 1, bLang.Length);
 			Array.Copy(bDesc, 0, data, bLang.Length+1, bDesc.Length);
-			data[data.Length-1] = data[data.Length-2] = (byte)0x00;
+			data[data.Length-1] = data[data.Length-2] = 0x00;
 			comment.Data = data;
 			this.frames.Add(comment);
 		}
