@@ -187,7 +187,7 @@ namespace ID3Sync.IO {
 			WMT_ATTR_DATATYPE attributeType;
 			byte[] attributeValue = null;
 			ushort attributeLength = 0;
-			// accorting to manual, this must be 0xFFFF: current attr #
+			// according to manual, this must be 0xFFFF: current attr #
 			ushort languageIndex = 0xFFFF;
 			try {
 				header.GetAttributeByName(
@@ -225,7 +225,7 @@ namespace ID3Sync.IO {
 			WMT_ATTR_DATATYPE attributeType
 		) {
 
-			// accorging to manual, this must be 0xFFFF: current attr #
+			// according to manual, this must be 0xFFFF: current attr #
 			ushort languageIndex = 0xFFFF;
 			// The length is cut to 16 bits. Values longer than 65535 bytes would be stored with a
 			// wrong length.
