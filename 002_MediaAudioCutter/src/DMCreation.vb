@@ -12,10 +12,10 @@ Public Class DMCreation
         ' "Content-Transfer-Encoding: binary", then an empty line that separates the headers from
         ' the binary data.
         Dim l_strBuilder As New System.Text.StringBuilder
-        l_strBuilder.Append("--mime_content_boundary" & "" & Environment.NewLine)
+        l_strBuilder.Append("--mime_content_boundary" & Environment.NewLine)
         l_strBuilder.Append("Content-Type: " & a_strContentType)
         l_strBuilder.Append(Environment.NewLine)
-        l_strBuilder.Append("Content-Transfer-Encoding: binary" & "" & Environment.NewLine)
+        l_strBuilder.Append("Content-Transfer-Encoding: binary" & Environment.NewLine)
         l_strBuilder.Append(Environment.NewLine)
 
         Return l_strBuilder.ToString()
