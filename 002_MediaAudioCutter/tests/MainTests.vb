@@ -1,5 +1,5 @@
 ''' <summary>
-''' The program's jobs as frmMain and its dialogs join them. Message boxes that appear are read
+''' What the program does, through frmMain and its dialogs. Message boxes that appear are read
 ''' and closed by a timer, which runs inside their modal loop.
 ''' </summary>
 Public Class MainTests
