@@ -12,7 +12,7 @@ DOTNET_BUILD := dotnet build -nologo -v q -clp:ErrorsOnly
 PORT ?= 8731
 EXPIRY ?= 60
 SERVER := mono stubs/dbsMediaAudioCutter/$(BIN)/dbsMediaAudioCutter.exe
-TESTS := 001_ID3Sync/tests/$(BIN)/ID3Sync.Tests.dll 002_MediaAudioCutter/tests/$(BIN)/MediaAudioCutter.Tests.dll
+TESTS := ID3Sync/tests/$(BIN)/ID3Sync.Tests.dll MediaAudioCutter/tests/$(BIN)/MediaAudioCutter.Tests.dll
 
 .PHONY: check install build test start example
 
@@ -27,9 +27,9 @@ build:
 	$(MAKE) -C stubs/WMVCore
 	$(DOTNET_BUILD) stubs/enhAacPlusEnc/enhAacPlusEnc.vbproj
 	$(DOTNET_BUILD) stubs/dbsMediaAudioCutter/dbsMediaAudioCutter.vbproj
-	$(DOTNET_BUILD) 001_ID3Sync/tests/ID3Sync.Tests.csproj
-	$(DOTNET_BUILD) 001_ID3Sync/example/ID3SyncExample.csproj
-	$(DOTNET_BUILD) 002_MediaAudioCutter/tests/MediaAudioCutter.Tests.vbproj
+	$(DOTNET_BUILD) ID3Sync/tests/ID3Sync.Tests.csproj
+	$(DOTNET_BUILD) ID3Sync/example/ID3SyncExample.csproj
+	$(DOTNET_BUILD) MediaAudioCutter/tests/MediaAudioCutter.Tests.vbproj
 	for t in $(TESTS); do cp $(RUNNER)/* $$(dirname $$t)/; done
 
 # Each test assembly runs under Mono, from a copy of xunit's console runner beside it (so that
@@ -53,9 +53,9 @@ test:
 start: build
 	mkdir -p $(OUT)/data
 	$(SERVER) $(PORT) $(EXPIRY) $(OUT)/data & trap "kill $$!" EXIT INT TERM; sleep 2; \
-	cd 002_MediaAudioCutter/src/$(BIN) && http_proxy=http://127.0.0.1:$(PORT) \
+	cd MediaAudioCutter/src/$(BIN) && http_proxy=http://127.0.0.1:$(PORT) \
 		$$([ -n "$$DISPLAY" ] || echo xvfb-run -a) mono MediaAudioCutter.exe
 
 example:
-	$(DOTNET_BUILD) 001_ID3Sync/example/ID3SyncExample.csproj
-	mono 001_ID3Sync/example/$(BIN)/ID3SyncExample.exe "$(FILE)" $(ARGS)
+	$(DOTNET_BUILD) ID3Sync/example/ID3SyncExample.csproj
+	mono ID3Sync/example/$(BIN)/ID3SyncExample.exe "$(FILE)" $(ARGS)

@@ -1,6 +1,6 @@
 // A stand-in for the Windows Media Format SDK's metadata editor (WMVCore.dll), built on TagLib.
 // WMCreateEditor returns one object with two COM interfaces, IWMMetadataEditor2 and
-// IWMHeaderInfo3, whose vtable slots follow the declarations in 001_ID3Sync/src/IO/WMA.cs.
+// IWMHeaderInfo3, whose vtable slots follow the declarations in ID3Sync/src/IO/WMA.cs.
 // Title, Author and Description are TagLib's title, artist and comment; any other name is an
 // ASF attribute. Stream numbers are ignored: every attribute is file-level. A string that is set
 // must end in its terminator (WMT_TYPE_STRING is null-terminated), as GetAttributeByName's does.

@@ -1,6 +1,6 @@
 ' Stand-in for the vendor's DM upload and registration web services (dbDMService.asmx and
 ' dbRegistrationService.asmx), which MediaAudioCutter calls through the SOAP clients in
-' 002_MediaAudioCutter/src/dbsMediaAudioCutter/Reference.vb. It is no licence server: every
+' MediaAudioCutter/src/dbsMediaAudioCutter/Reference.vb. It is no licence server: every
 ' registration is refused.
 '
 '   mono dbsMediaAudioCutter.exe PORT EXPIRY_MINUTES DATA_FOLDER
